@@ -851,7 +851,7 @@ Public Class HMapDwgConvert
                         convertItem = convertItem_LINE_to_LINE(MapProj, SourceObj, SourceTrAct, DestAcadDocDB, DestTrAct, GlobalVars)
 
                      Case Else
-                        Call TORTERIOMessaging.MessageAdd("Fehler bei Objektkonvertierung aufgetreten, Konvertierung von " & cDXFName_LWPOLYLINE & " nach " & DestObjDxfName & " nicht unterstützt, bitte an TORTERIO-Solutions GmbH übermitteln", "TORTERIO.HMap.HMapDwgConvert.DwgConvItem.convertItem", Nothing, True, TORTERIOMessaging.MsgTypes.F)
+                        Call TORTERIOMessaging.MessageAdd("Fehler bei Objektkonvertierung aufgetreten, Konvertierung von " & cDXFName_LINE & " nach " & DestObjDxfName & " nicht unterstützt, bitte an TORTERIO-Solutions GmbH übermitteln", "TORTERIO.HMap.HMapDwgConvert.DwgConvItem.convertItem", Nothing, True, TORTERIOMessaging.MsgTypes.F)
                   End Select
 
                Case Else

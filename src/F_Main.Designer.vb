@@ -364,8 +364,6 @@ Partial Class F_Main
         '
         'CHK_AnalyseModelspaceOnly
         '
-        Me.CHK_AnalyseModelspaceOnly.Checked = True
-        Me.CHK_AnalyseModelspaceOnly.CheckState = System.Windows.Forms.CheckState.Checked
         Me.CHK_AnalyseModelspaceOnly.Enabled = False
         Me.CHK_AnalyseModelspaceOnly.FlatStyle = System.Windows.Forms.FlatStyle.Flat
         Me.CHK_AnalyseModelspaceOnly.Location = New System.Drawing.Point(1, 1)

@@ -42,7 +42,8 @@ Public Class F_Main
         DwgConvItem.initDgv(DGV_AllConfig)
 
         ' Also raises CHK_AnalyseModelspaceOnly_CheckedChanged when the saved value differs from
-        ' the checked default.
+        ' the unchecked default. A checked default in the designer raised that handler in
+        ' InitializeComponent, which saved True over the stored value before it was read here.
         CHK_AnalyseModelspaceOnly.Checked = My.Settings.FORM_CheckModelspaceOnly
 
         ' Stored paths are restored only if the file still exists. Setting the text raises
@@ -267,6 +268,10 @@ Public Class F_Main
                         pOKDebug = False
 
                         'TransactionsManager aufbauen
+                        ' Deleting the source elements changes the current drawing, so it is locked first.
+                        If CHK_DeleteSourceElements.Checked Then
+                            pAcadDocLock = pAcadDocument.LockDocument()
+                        End If
                         'neuen Hintergrund-Transaction aufbauen
                         pTransCurr = pAcadDocument.TransactionManager.StartTransaction()
 
@@ -318,6 +323,13 @@ Public Class F_Main
                                 End If
                             End If
                         Next
+
+                        ' The converted source objects are erased in pTransCurr, so they go with its commit.
+                        If CHK_DeleteSourceElements.Checked Then
+                            For Each pObjID As Autodesk.AutoCAD.DatabaseServices.ObjectId In pResultDwgObjIDs
+                                getObjectByObjectID(pTransCurr, pObjID, OpenMode.ForWrite).Erase()
+                            Next
+                        End If
 
                         If pTransCurr IsNot Nothing Then
                             pTransCurr.Commit()
