@@ -30,7 +30,14 @@ Module Program
         Dim doc = AcApp.DocumentManager.Open(args(1), False)
         summary.Text = Describe(doc)
 
-        ' 3. Load the plug-in as NETLOAD does and find the command.
+        ' 3. Load the plug-in as NETLOAD does and find the command; the plug-in's own references
+        '    come from its folder, whatever version they were built against.
+        Dim pluginDir = IO.Path.GetDirectoryName(IO.Path.GetFullPath(args(0)))
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve,
+            Function(sender, e)
+                Dim file = IO.Path.Combine(pluginDir, New AssemblyName(e.Name).Name & ".dll")
+                Return If(IO.File.Exists(file), Assembly.LoadFrom(file), Nothing)
+            End Function
         Dim command As MethodInfo = FindCommand(Assembly.LoadFrom(args(0)), args(2))
         If command Is Nothing Then
             Console.Error.WriteLine("Unbekannter Befehl: " & args(2))

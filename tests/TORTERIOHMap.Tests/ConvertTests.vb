@@ -24,12 +24,18 @@ Public Class ConvertTests
       Dialog.DialogResult = DialogResult.OK
    End Sub
 
-   ''' <summary>Analyses the drawing with the rules and presses KONVERTIEREN; returns the dialogs' texts.</summary>
-   Private Function RunConversion(ParamArray Rules As DwgConvItem()) As List(Of String)
+   ''' <summary>Starts the command, chooses template and rules and analyses the drawing.</summary>
+   Private Sub Prepare(Rules As DwgConvItem(), Optional DeleteSourceElements As Boolean = False)
       pForm = StartCommand(pDrawing)
+      pForm.CHK_DeleteSourceElements.Checked = DeleteSourceElements
       pForm.TXT_TemplateDwgName.Text = WriteFile(pDir, "Vorlage.dwt", Template)
       pForm.TXT_ConfigName.Text = WriteRules(pDir, Rules)
       pForm.CMD_AnalyseDrawing_Current.PerformClick()
+   End Sub
+
+   ''' <summary>Prepares the form with the rules and presses KONVERTIEREN; returns the dialogs' texts.</summary>
+   Private Function RunConversion(ParamArray Rules As DwgConvItem()) As List(Of String)
+      Prepare(Rules)
       Using lDialogs As New DialogWatcher(AddressOf EnterGlobals)
          pForm.CMD_DwgConvert.PerformClick()
          Return lDialogs.Texts
@@ -85,10 +91,7 @@ Public Class ConvertTests
 
    <Fact>
    Public Sub J9_Convert_CancelledOrWithoutTemplateGivesItsMessageAndChangesNothing()
-      pForm = StartCommand(pDrawing)
-      pForm.TXT_TemplateDwgName.Text = WriteFile(pDir, "Vorlage.dwt", Template)
-      pForm.TXT_ConfigName.Text = WriteRules(pDir, StandardRules)
-      pForm.CMD_AnalyseDrawing_Current.PerformClick()
+      Prepare(StandardRules)
       Using lDialogs As New DialogWatcher
          pForm.CMD_DwgConvert.PerformClick()
          File.Delete(pForm.TXT_TemplateDwgName.Text)
@@ -103,11 +106,7 @@ Public Class ConvertTests
 
    <Fact>
    Public Sub J10_DeleteSourceElements_ErasesTheConvertedObjectsFromTheCurrentDrawing()
-      pForm = StartCommand(pDrawing)
-      pForm.CHK_DeleteSourceElements.Checked = True
-      pForm.TXT_TemplateDwgName.Text = WriteFile(pDir, "Vorlage.dwt", Template)
-      pForm.TXT_ConfigName.Text = WriteRules(pDir, StandardRules)
-      pForm.CMD_AnalyseDrawing_Current.PerformClick()
+      Prepare(StandardRules, DeleteSourceElements:=True)
       Using lDialogs As New DialogWatcher(AddressOf EnterGlobals)
          pForm.CMD_DwgConvert.PerformClick()
       End Using
