@@ -159,79 +159,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     ''' <summary>A list of object ids.</summary>
     Public Class ObjectIdCollection
-        Implements IEnumerable(Of ObjectId), IDisposable
-
-        Private ReadOnly items As New List(Of ObjectId)
-
-        Public Function Add(value As ObjectId) As Integer
-            items.Add(value)
-            Return items.Count - 1
-        End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return items.Count
-            End Get
-        End Property
-
-        Default Public Property Item(index As Integer) As ObjectId
-            Get
-                Return items(index)
-            End Get
-            Set(value As ObjectId)
-                items(index) = value
-            End Set
-        End Property
-
-        Public Function Contains(value As ObjectId) As Boolean
-            Return items.Contains(value)
-        End Function
-
-        Public Sub Remove(value As ObjectId)
-            items.Remove(value)
-        End Sub
+        Inherits System.Collections.ObjectModel.Collection(Of ObjectId)
+        Implements IDisposable
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of ObjectId) Implements IEnumerable(Of ObjectId).GetEnumerator
-            Return items.GetEnumerator()
-        End Function
-
-        Private Function GetEnumeratorObj() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return items.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A list of database objects (e.g. the pieces from GetSplitCurves).</summary>
     Public Class DBObjectCollection
-        Implements IEnumerable, IDisposable
-
-        Private ReadOnly items As New List(Of DBObject)
-
-        Public Function Add(value As DBObject) As Integer
-            items.Add(value)
-            Return items.Count - 1
-        End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return items.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(index As Integer) As DBObject
-            Get
-                Return items(index)
-            End Get
-        End Property
+        Inherits System.Collections.ObjectModel.Collection(Of DBObject)
+        Implements IDisposable
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return items.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>A source id and the id of its clone.</summary>

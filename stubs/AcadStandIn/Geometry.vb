@@ -204,46 +204,13 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
     End Structure
 
-    ''' <summary>A list of points.</summary>
+    ''' <summary>A list of points (Contains compares with the tolerance of Point3d).</summary>
     Public Class Point3dCollection
-        Implements IEnumerable, IDisposable
-
-        Private ReadOnly items As New List(Of Point3d)
-
-        Public Function Add(value As Point3d) As Integer
-            items.Add(value)
-            Return items.Count - 1
-        End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return items.Count
-            End Get
-        End Property
-
-        Default Public Property Item(index As Integer) As Point3d
-            Get
-                Return items(index)
-            End Get
-            Set(value As Point3d)
-                items(index) = value
-            End Set
-        End Property
-
-        Public Function Contains(value As Point3d) As Boolean
-            Return items.Any(Function(p) p = value)
-        End Function
-
-        Public Sub Clear()
-            items.Clear()
-        End Sub
+        Inherits System.Collections.ObjectModel.Collection(Of Point3d)
+        Implements IDisposable
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return items.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>Small vector helpers used by the stand-in.</summary>

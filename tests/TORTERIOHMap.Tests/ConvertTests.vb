@@ -127,15 +127,16 @@ Public Class ConvertTests
    End Sub
 
    <Theory>
-   <InlineData(cDXFName_LWPOLYLINE, cDwgConvItem_DestZType_Z0, "LWPOLYLINE S_ACHSE 10,10,0 20,10,0 20,20,0 closed")>
-   <InlineData(cDXFName_LWPOLYLINE, cDwgConvItem_DestZType_ZIsOriginal, "")>
-   <InlineData(cDXFName_3DPOLYLINE, cDwgConvItem_DestZType_Z0, "POLYLINE S_ACHSE 10,10,0 20,10,0 20,20,0 closed")>
-   <InlineData(cDXFName_3DPOLYLINE, cDwgConvItem_DestZType_ZInAttr, "POLYLINE S_ACHSE 10,10,123.45 20.0004,10,56.5 20,20,4 closed")>
-   Public Sub ZMode_OfAPolyline(DestType As String, ZType As String, Expected As String)
+   <InlineData(cDXFName_LWPOLYLINE, cDwgConvItem_DestZType_Z0, "LWPOLYLINE S_ACHSE 10,10,0 20,10,0 20,20,0 closed", "")>
+   <InlineData(cDXFName_LWPOLYLINE, cDwgConvItem_DestZType_ZIsOriginal, "", "kann nicht mit Typ '" & cDwgConvItem_DestZType_ZIsOriginal & "' durchgeführt werden")>
+   <InlineData(cDXFName_3DPOLYLINE, cDwgConvItem_DestZType_Z0, "POLYLINE S_ACHSE 10,10,0 20,10,0 20,20,0 closed", "")>
+   <InlineData(cDXFName_3DPOLYLINE, cDwgConvItem_DestZType_ZInAttr, "POLYLINE S_ACHSE 10,10,123.45 20.0004,10,56.5 20,20,4 closed", "")>
+   <InlineData(cDXFName_LINE, cDwgConvItem_DestZType_Z0, "", "Konvertierung von LWPOLYLINE nach LINE nicht unterstützt")>
+   Public Sub ZMode_OfAPolyline(DestType As String, ZType As String, Expected As String, Message As String)
       Dim lTexts As List(Of String) = RunConversion(Rule("Strasse", "LWPOLYLINE", "", DestType, "S_ACHSE", ZType, ZAttName:="HOEHE;H"))
       Assert.Equal(Expected, String.Join("|", Result()))
-      If Expected = "" Then
-         Assert.Contains("kann nicht mit Typ '" & ZType & "' durchgeführt werden", lTexts(1))
+      If Message <> "" Then
+         Assert.Contains(Message, lTexts(1))
       End If
    End Sub
 
