@@ -25,10 +25,10 @@ Public Class ConvertTests
    End Sub
 
    ''' <summary>Starts the command, chooses template and rules and analyses the drawing.</summary>
-   Private Sub Prepare(Rules As DwgConvItem(), Optional DeleteSourceElements As Boolean = False)
+   Private Sub Prepare(Rules As DwgConvItem(), Optional DeleteSourceElements As Boolean = False, Optional TemplateLines As String() = Nothing)
       pForm = StartCommand(pDrawing)
       pForm.CHK_DeleteSourceElements.Checked = DeleteSourceElements
-      pForm.TXT_TemplateDwgName.Text = WriteFile(pDir, "Vorlage.dwt", Template)
+      pForm.TXT_TemplateDwgName.Text = WriteFile(pDir, "Vorlage.dwt", If(TemplateLines, Template))
       pForm.TXT_ConfigName.Text = WriteRules(pDir, Rules)
       pForm.CMD_AnalyseDrawing_Current.PerformClick()
    End Sub
@@ -158,6 +158,17 @@ Public Class ConvertTests
    Public Sub Scale_AbsoluteBeforeRelative(Absolut As Double, Relative As Double, Expected As String)
       RunConversion(Rule("VM", "INSERT", "VMP", "INSERT", "P_VM", cDwgConvItem_DestZType_Z0, "VM_NEU", ScaleAbsolut:=Absolut, ScaleRelative:=Relative))
       Assert.Equal(Expected, String.Join("|", Result().Select(Function(pText) pText.Split(" "c)(4))))
+   End Sub
+
+   <Fact>
+   Public Sub ObjectData_TableMissingInTheTemplateIsDefinedWithTheGlobalFields()
+      Prepare({Rule("Strasse", "LINE", "", "LINE", "S_ACHSE", cDwgConvItem_DestZType_Z0)}, TemplateLines:=Template.Where(Function(pLine) Not pLine.StartsWith("ODTABLE")).ToArray)
+      Using lDialogs As New DialogWatcher(AddressOf EnterGlobals)
+         pForm.CMD_DwgConvert.PerformClick()
+      End Using
+      Dim lResult As Database = ReadDrawing(ResultFile)
+      Assert.Equal("BESTMET=CAD ERFADAT=20261215 ERFANAM=MusMa KATEGORIE=- GRUPPE=- HERKUNFT=MAG_STPL_STVE",
+                   String.Join(" ", lResult.FindODTable("ATT").Fields.Zip(ModelSpaceEntities(lResult).Single.ODRecords.Single.Values, Function(pField, pValue) pField & "=" & pValue)))
    End Sub
 
    <Fact>
