@@ -1,6 +1,5 @@
 ' Host program of the AutoCAD / Map 3D stand-in: loads a plug-in, opens a drawing and runs one command (not Autodesk code).
 Imports System.Reflection
-Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Runtime
