@@ -162,20 +162,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Verts.Insert(index, pt)
         End Sub
 
-        Public ReadOnly Property NumberOfVertices As Integer
-            Get
-                Return Verts.Count
-            End Get
-        End Property
-
-        Public Function GetPoint2dAt(index As Integer) As Point2d
-            Return Verts(index)
-        End Function
-
-        Public Function GetPoint3dAt(index As Integer) As Point3d
-            Return New Point3d(Verts(index).X, Verts(index).Y, Elevation)
-        End Function
-
         Public Property Elevation As Double
         Public Shadows Property Closed As Boolean
 

@@ -265,12 +265,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property IsNewObject As Boolean
-            Get
-                Return Slot Is Nothing OrElse (AddedTx IsNot Nothing AndAlso Not AddedTx.IsEnded)
-            End Get
-        End Property
-
         Public ReadOnly Property IsAProxy As Boolean
             Get
                 Return False

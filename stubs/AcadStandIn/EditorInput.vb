@@ -38,10 +38,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub PostCommandPrompt()
             Console.Out.WriteLine("Befehl: ")
         End Sub
-
-        Public Sub WriteMessage(message As String)
-            Console.Out.Write(message)
-        End Sub
     End Class
 
 End Namespace

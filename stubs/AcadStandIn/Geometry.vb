@@ -152,12 +152,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return m(r * 4 + c)
         End Function
 
-        Public Shared ReadOnly Property Identity As Matrix3d
-            Get
-                Return New Matrix3d(New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0})
-            End Get
-        End Property
-
         Public Shared Function Displacement(vector As Vector3d) As Matrix3d
             Return New Matrix3d(New Double() {1, 0, 0, vector.X, 0, 1, 0, vector.Y, 0, 0, 1, vector.Z})
         End Function

@@ -1,5 +1,4 @@
 ' Stand-in for the object data part of AutoCAD Map 3D's Autodesk.Gis.Map API (plain replacement for the host; not Autodesk code).
-Imports System.Collections.Specialized
 Imports Autodesk.AutoCAD.DatabaseServices
 
 Namespace Autodesk.Gis.Map
@@ -98,11 +97,6 @@ Namespace Autodesk.Gis.Map.ObjectData
             db.ODTables.Add(New ODTableDef(tableName, fieldDefinitions.Items.Select(Function(d) d.Name), description))
         End Sub
 
-        Public Function GetTableNames() As StringCollection
-            Dim names As New StringCollection()
-            names.AddRange(db.ODTables.Select(Function(t) t.Name).ToArray())
-            Return names
-        End Function
     End Class
 
     ''' <summary>One object data table.</summary>
@@ -129,7 +123,6 @@ Namespace Autodesk.Gis.Map.ObjectData
 
         ''' <summary>Makes the record one of this table, with one empty value per field.</summary>
         Public Sub InitRecord(record As Record)
-            record.TableNameValue = def.Name
             record.Values.Clear()
             record.Values.AddRange(def.Fields.Select(Function(n) New Utilities.MapValue("")))
         End Sub
@@ -140,52 +133,12 @@ Namespace Autodesk.Gis.Map.ObjectData
             ent.Database?.EnsureODTable(def)
             ent.ODRecords.Add(New ODRecord(def.Name, record.Values.Select(Function(v) v.StrValue)))
         End Sub
-
-        ''' <summary>The records of this table attached to the entity (copies).</summary>
-        Public Function GetObjectTableRecords(ignored As UInteger, id As ObjectId, mode As OpenMode, openErased As Boolean) As Records
-            Dim result As New Records()
-            For Each r In DirectCast(id.Target, Entity).ODRecords
-                If Not String.Equals(r.TableName, def.Name, StringComparison.OrdinalIgnoreCase) Then Continue For
-                Dim rec As New Record With {.TableNameValue = def.Name}
-                rec.Values.AddRange(r.Values.Select(Function(v) New Utilities.MapValue(v)))
-                result.Items.Add(rec)
-            Next
-            Return result
-        End Function
-    End Class
-
-    ''' <summary>Records read from an entity.</summary>
-    Public Class Records
-        Implements IEnumerable(Of Record), IDisposable
-
-        Friend ReadOnly Items As New List(Of Record)
-
-        Friend Sub New()
-        End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of Record) Implements IEnumerable(Of Record).GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
-
-        Private Function GetEnumeratorObj() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     ''' <summary>One record: a value per field of its table.</summary>
     Public Class Record
         Implements IDisposable
 
-        Friend TableNameValue As String = ""
         Friend ReadOnly Values As New List(Of Utilities.MapValue)
 
         Friend Sub New()
@@ -195,21 +148,9 @@ Namespace Autodesk.Gis.Map.ObjectData
             Return New Record()
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Values.Count
-            End Get
-        End Property
-
         Default Public ReadOnly Property Item(index As Integer) As Utilities.MapValue
             Get
                 Return Values(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property TableName As String
-            Get
-                Return TableNameValue
             End Get
         End Property
 

@@ -14,12 +14,6 @@ Namespace Autodesk.AutoCAD.Windows
         Public Sub Focus()
             Form.Activate()
         End Sub
-
-        Public ReadOnly Property Handle As IntPtr
-            Get
-                Return Form.Handle
-            End Get
-        End Property
     End Class
 
     ''' <summary>Location and size of a window.</summary>
