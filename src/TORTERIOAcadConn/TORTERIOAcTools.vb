@@ -71,18 +71,25 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
          Return lRet
       End Function
 
-      ''' <summary>Attributreferenz mit der Bezeichnung Tag (ohne Beachtung der Gross-/Kleinschreibung), Nothing wenn keine</summary>
-      Public Function BlockRefGetAttRef(ByRef TrAct As Transaction, ByVal AttColl As AttributeCollection, ByVal Tag As String, Optional ByVal OpenMode As OpenMode = OpenMode.ForRead) As AttributeReference
+      ''' <summary>Attributreferenzen mit der Bezeichnung Tag (ohne Beachtung der Gross-/Kleinschreibung), lesend geöffnet</summary>
+      Private Function getAttRefsByTag(ByRef TrAct As Transaction, ByVal AttColl As AttributeCollection, ByVal Tag As String) As List(Of AttributeReference)
+         Dim lRet As New List(Of AttributeReference)
          For Each lAttId As ObjectId In AttColl
             Dim lAttRef As AttributeReference = CType(TrAct.GetObject(lAttId, OpenMode.ForRead), AttributeReference)
             If String.Compare(lAttRef.Tag, Tag.Trim, True) = 0 Then
-               If OpenMode = OpenMode.ForWrite Then
-                  lAttRef.UpgradeOpen()
-               End If
-               Return lAttRef
+               lRet.Add(lAttRef)
             End If
          Next
-         Return Nothing
+         Return lRet
+      End Function
+
+      ''' <summary>erste Attributreferenz mit der Bezeichnung Tag (ohne Beachtung der Gross-/Kleinschreibung), Nothing wenn keine</summary>
+      Public Function BlockRefGetAttRef(ByRef TrAct As Transaction, ByVal AttColl As AttributeCollection, ByVal Tag As String, Optional ByVal OpenMode As OpenMode = OpenMode.ForRead) As AttributeReference
+         Dim lAttRef As AttributeReference = getAttRefsByTag(TrAct, AttColl, Tag).FirstOrDefault
+         If lAttRef IsNot Nothing AndAlso OpenMode = OpenMode.ForWrite Then
+            lAttRef.UpgradeOpen()
+         End If
+         Return lAttRef
       End Function
 
       ''' <summary>Wert des Attributs mit der Bezeichnung Tag ("" wenn keines)</summary>
@@ -98,18 +105,15 @@ Namespace Global.TORTERIO.TORTERIOAcadConn
       ''' <param name="AllWithTag">alle Attribute mit dieser Bezeichnung setzen (sonst nur das erste)</param>
       ''' <returns>Ident, ob ein Attribut gesetzt wurde</returns>
       Public Function BlockRefSetAttValue(ByRef TrAct As Transaction, ByVal AttColl As AttributeCollection, ByVal Tag As String, ByVal Value As String, ByVal AllWithTag As Boolean) As Boolean
-         BlockRefSetAttValue = False
-         For Each lAttId As ObjectId In AttColl
-            Dim lAttRef As AttributeReference = CType(TrAct.GetObject(lAttId, OpenMode.ForRead), AttributeReference)
-            If String.Compare(lAttRef.Tag, Tag.Trim, True) = 0 Then
-               lAttRef.UpgradeOpen()
-               lAttRef.TextString = Value
-               BlockRefSetAttValue = True
-               If Not AllWithTag Then
-                  Exit For
-               End If
-            End If
+         Dim lAttRefs As List(Of AttributeReference) = getAttRefsByTag(TrAct, AttColl, Tag)
+         If Not AllWithTag Then
+            lAttRefs = lAttRefs.Take(1).ToList
+         End If
+         For Each lAttRef As AttributeReference In lAttRefs
+            lAttRef.UpgradeOpen()
+            lAttRef.TextString = Value
          Next
+         Return lAttRefs.Count > 0
       End Function
 
       ''' <summary>Name des Blocks einer Blockreferenz</summary>
