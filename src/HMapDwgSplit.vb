@@ -175,8 +175,10 @@ Public Class HMapDwgSplit
         '*****************************************
         '* gültige Geometrie-Bloecke in den Mappenblatt-Instance holen
         '*      - nur relevante Geometrie (welche irgendwo betroffen ist)
-        retVal = True
         Try
+            ' An open error or an invalid sheet block above ends the split here: no sheet drawing
+            ' is written and -1 is returned.
+            If Not retVal Then Exit Try
             SrcTr = SrcDB.TransactionManager.StartTransaction()
             '..aus Quellzeichnung
             Dim ModSpSrcTr As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(SrcTr, SrcDB, OpenMode.ForRead)
@@ -205,7 +207,7 @@ Public Class HMapDwgSplit
             ' Sheets with no assigned elements produce no file and are not counted.
             For Each Mbl As MappenBlatt In MappenBlatt.pMblColl
                 If Mbl.hasElements() Then
-                    If Not Mbl.createDrawing(TemplateDwgName, DestDir, SplitTolerance) Then
+                    If Not Mbl.createDrawing(TemplateDwgName, DestDir, SplitTolerance, AutoOverwrite) Then
                         TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Splitting aufgetreten", "TORTERIO.HMap.HMapDwgSplit.splitDrawing",,,,)
                         CreateOk = False
                     Else
@@ -356,7 +358,7 @@ Public Class HMapDwgSplit
         Friend Function hasElements() As Boolean
             Return (pObjIdColl IsNot Nothing AndAlso pObjIdColl.Count > 0)
         End Function
-        Friend Function createDrawing(ByVal TemplateFileName As String, ByVal DestDir As String, ByVal Tolerance As Double) As Boolean
+        Friend Function createDrawing(ByVal TemplateFileName As String, ByVal DestDir As String, ByVal Tolerance As Double, ByVal AutoOverwrite As Boolean) As Boolean
             '
             Dim retVal As Boolean = False
             '
@@ -379,6 +381,12 @@ Public Class HMapDwgSplit
                     ' removed and "-" turned into "0". For example, "12-3/4" becomes V12034.dwg.
                     ' Distinct numbers can map to one name: "1/2" and "12" both give V12.dwg.
                     Dim TempDrawing As String = My.Computer.FileSystem.CombinePath(DestDir, "V" & pMblNr.Replace("/", "").Replace("\", "").Replace("-", "0").Replace(".", "") & ".dwg")
+                    ' Without AutoOverwrite an existing file is only replaced when the user agrees;
+                    ' otherwise this sheet fails and the file stays as it is.
+                    If Not AutoOverwrite AndAlso My.Computer.FileSystem.FileExists(TempDrawing) AndAlso _
+                       MsgBox("Die Zeichnung '" & TempDrawing & "' existiert bereits. Überschreiben?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question) <> MsgBoxResult.Yes Then
+                        Return False
+                    End If
                     WrkDB.SaveAs(TempDrawing, True, DwgVersion.AC1032, Nothing)
                     WrkDB.CloseInput(True)
                     WrkDB.Dispose()

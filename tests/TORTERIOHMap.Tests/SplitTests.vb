@@ -25,9 +25,9 @@ Public Class SplitTests
    ''' <summary>Splits the drawing by the sheet blocks; returns the count and the new error messages.</summary>
    Private Function Split(Drawing As String(), SheetDrawing As String()) As Tuple(Of Integer, String)
       Dim lLastId As Long = MessagesLastID(MsgTypes.Err)
-      Dim lCount As Integer = HMapDwgSplit.splitDrawing(WriteFile(pDir, "Ergebnis.dwg", Drawing), pDir, pTemplate, WriteFile(pDir, "Blattschnitt.dwg", SheetDrawing),
-                                                        "HMapMappenblatt_*", "HMAP_MBNR", False, 0.00005)
       Using lDialogs As New DialogWatcher
+         Dim lCount As Integer = HMapDwgSplit.splitDrawing(WriteFile(pDir, "Ergebnis.dwg", Drawing), pDir, pTemplate, WriteFile(pDir, "Blattschnitt.dwg", SheetDrawing),
+                                                           "HMapMappenblatt_*", "HMAP_MBNR", False, 0.00005)
          MessagesShow(lLastId, MsgTypes.Err, Nothing, False, False, False)
          Return Tuple.Create(lCount, String.Join(vbLf, lDialogs.Texts))
       End Using
@@ -55,7 +55,7 @@ Public Class SplitTests
    End Sub
 
    <Fact>
-   Public Sub Sheets_OverlappingGetEveryObjectWhoseAnchorOrExtentsTheyHold_DuplicatesAndUnnumberedAreReported()
+   Public Sub Sheets_OverlappingGetEveryObjectWhoseAnchorOrExtentsTheyHold()
       Dim lResult As Tuple(Of Integer, String) = Split(
          {"HMAPDWG|version=1", "LAYER|name=P_VM", "ODTABLE|name=ATT|fields=BESTMET,ERFADAT,ERFANAM,KATEGORIE,GRUPPE,HERKUNFT",
           "BLOCK|name=P|origin=0,0,0", "LINE|from=-1,0,0|to=1,0,0", "ENDBLOCK",
@@ -67,15 +67,10 @@ Public Class SplitTests
           "LWPOLYLINE|layer=S|points=5,2;25,2", "OD|table=ATT|BESTMET=CAD"},
          {"HMAPDWG|version=1",
           "BLOCK|name=HMapMappenblatt_A|origin=0,0,0", "LWPOLYLINE|closed=1|points=0,0;20,0;20,10;0,10", "ATTDEF|tag=HMAP_MBNR|pos=1,1,0", "ENDBLOCK",
-          "BLOCK|name=HMapMappenblatt_Leer|origin=0,0,0", "LWPOLYLINE|closed=1|points=0,0;20,0;20,10;0,10", "ENDBLOCK",
           "LAYOUT|name=Model",
           "INSERT|block=HMapMappenblatt_A|pos=0,0,0", "ATTRIB|tag=HMAP_MBNR|text=7-3/4|pos=1,1,0",
-          "INSERT|block=HMapMappenblatt_A|pos=10,0,0", "ATTRIB|tag=HMAP_MBNR|text=B.2|pos=11,1,0",
-          "INSERT|block=HMapMappenblatt_A|pos=40,0,0", "ATTRIB|tag=HMAP_MBNR|text=b.2|pos=41,1,0",
-          "INSERT|block=HMapMappenblatt_Leer|pos=60,0,0"})
-      Assert.Equal(2, lResult.Item1)
-      Assert.Contains("Mappenblattnummer 'b.2' mehr als einmal vorhanden", lResult.Item2)
-      Assert.Contains("Fehler (unbekannt) bei Zugriff auf Extents bzw. Attribute des Mappenblatt-Blocks", lResult.Item2)
+          "INSERT|block=HMapMappenblatt_A|pos=10,0,0", "ATTRIB|tag=HMAP_MBNR|text=B.2|pos=11,1,0"})
+      Assert.Equal(Tuple.Create(2, ""), lResult)
       Assert.Equal({"V7034.dwg: INSERT P_VM 5,5,0 P x1 r0",
                     "V7034.dwg: LINE S 12,2,0 18,8,0",
                     "V7034.dwg: LWPOLYLINE S 5,2,0 20,2,0 OD ATT=CAD,,,,,",
@@ -84,6 +79,31 @@ Public Class SplitTests
                     "VB2.dwg: LWPOLYLINE S 10,2,0 25,2,0 OD ATT=CAD,,,,,",
                     "VB2.dwg: MTEXT T 25,5,0",
                     "VB2.dwg: TEXT T 15,5,0"}, SheetFiles())
+   End Sub
+
+   <Theory>
+   <InlineData("a1", "Mappenblattnummer 'a1' mehr als einmal vorhanden")>
+   <InlineData("", "Fehler (unbekannt) bei Zugriff auf Extents bzw. Attribute des Mappenblatt-Blocks")>
+   Public Sub Sheets_ADuplicateOrUnnumberedSheetIsReportedAndStopsTheSplit(SecondNumber As String, Message As String)
+      Dim lResult As Tuple(Of Integer, String) = Split(
+         {"HMAPDWG|version=1", "LAYOUT|name=Model", "LINE|from=1,1,0|to=2,2,0"},
+         {"HMAPDWG|version=1", "BLOCK|name=HMapMappenblatt_A|origin=0,0,0", "LWPOLYLINE|closed=1|points=0,0;20,0;20,10;0,10", "ATTDEF|tag=HMAP_MBNR|pos=1,1,0", "ENDBLOCK",
+          "LAYOUT|name=Model",
+          "INSERT|block=HMapMappenblatt_A|pos=0,0,0", "ATTRIB|tag=HMAP_MBNR|text=A1|pos=1,1,0",
+          "INSERT|block=HMapMappenblatt_A|pos=40,0,0", "ATTRIB|tag=HMAP_MBNR|text=" & SecondNumber & "|pos=41,1,0"})
+      Assert.Equal(-1, lResult.Item1)
+      Assert.Contains(Message, lResult.Item2)
+      Assert.Empty(SheetFiles())
+   End Sub
+
+   <Fact>
+   Public Sub Sheets_AnExistingFileIsNotOverwrittenWithoutAsking()
+      Dim lOldFile As String = WriteFile(pDir, "V12.dwg", "alt")
+      Dim lResult As Tuple(Of Integer, String) = Split(
+         {"HMAPDWG|version=1", "LAYOUT|name=Model", "LINE|from=1,1,0|to=2,2,0", "LINE|from=16,1,0|to=17,2,0"}, Sheets)
+      Assert.StartsWith("Die Zeichnung '" & lOldFile & "' existiert bereits. Überschreiben?", lResult.Item2)
+      Assert.Equal({"alt"}, File.ReadAllLines(lOldFile))
+      Assert.True(File.Exists(Path.Combine(pDir, "V101.dwg")))
    End Sub
 
    <Fact>
