@@ -517,9 +517,10 @@ Public Class HMapDwgConvert
             End If
 
          Catch ex As Exception
-            ' A null id makes isValid return False, so getDrawingObjects leaves this item out of
-            ' its list.
+            ' The id is cleared and the error is passed on, so getDrawingObjects reports it with
+            ' the object's handle and leaves this item out of its list.
             pObjID = ObjectId.Null
+            Throw
          End Try
 
       End Sub
@@ -620,6 +621,8 @@ Public Class HMapDwgConvert
 
       Private pLastPntColl As Collection = Nothing
       Private pLastPntColl_HeightAttributesStr As String = ""
+      ''' <summary>Transaktion der Konvertierung, in welcher pLastPntColl ermittelt wurde</summary>
+      Private pLastPntColl_TrAct As Transaction = Nothing
 
       Public Sub New()
       End Sub
@@ -841,6 +844,8 @@ Public Class HMapDwgConvert
                         convertItem = convertItem_LWPOLYLINE_to_LWPOLYLINE(MapProj, SourceObj, SourceTrAct, DestAcadDocDB, DestTrAct, GlobalVars)
                      Case cDXFName_3DPOLYLINE        'versuchen eine Polylinie in eine Polylinie3D zu konvertieren
                         convertItem = convertItem_LWPOLYLINE_to_3DPOLYLINE(MapProj, SourceObj, SourceTrAct, DestAcadDocDB, DestTrAct, GlobalVars)
+                     Case cDXFName_LINE              'Polylinie in eine Linie von ihrem Anfangs- zu ihrem Endpunkt
+                        convertItem = convertItem_LINE_to_LINE(MapProj, SourceObj, SourceTrAct, DestAcadDocDB, DestTrAct, GlobalVars)
                      Case Else
                         Call TORTERIOMessaging.MessageAdd("Fehler bei Objektkonvertierung aufgetreten, Konvertierung von " & cDXFName_LWPOLYLINE & " nach " & DestObjDxfName & " nicht unterstützt, bitte an TORTERIO-Solutions GmbH übermitteln", "TORTERIO.HMap.HMapDwgConvert.DwgConvItem.convertItem", Nothing, True, TORTERIOMessaging.MsgTypes.F)
                   End Select
@@ -981,14 +986,14 @@ Public Class HMapDwgConvert
                         Dim lSourceAttDef As String = lAttName(1).Replace("<", "").Replace(">", "")
 
                         If lSourceAttDef.ToUpper.StartsWith("" & cDwgConvItem_SourceType_ATT & ":") Then
-                           Dim lSourceAttName As String = lSourceAttDef.Replace("" & cDwgConvItem_SourceType_ATT & ":", "")
+                           Dim lSourceAttName As String = Replace(lSourceAttDef, "" & cDwgConvItem_SourceType_ATT & ":", "", , , CompareMethod.Text)
                            Dim lSourceAttValue As String = BlockRefGetAttValue(SourceTrAct, lAcadBlkRef.AttributeCollection, lSourceAttName)
 
                            'und wegschreiben
                            Call BlockRefSetAttValue(DestTrAct, lAcadBlkRef_Dest.AttributeCollection, lDestAttName, lSourceAttValue, False)
 
                         ElseIf lSourceAttDef.ToUpper.StartsWith("" & cDwgConvItem_SourceType_GLOBAL & ":") Then     'Wert aus globalen Attributen holen
-                           Dim lSourceGlobalAttName As String = lSourceAttDef.Replace("" & cDwgConvItem_SourceType_GLOBAL & ":", "")
+                           Dim lSourceGlobalAttName As String = Replace(lSourceAttDef, "" & cDwgConvItem_SourceType_GLOBAL & ":", "", , , CompareMethod.Text)
 
                            Try
                               ' The text after "GLOBAL:" must be a public property name of
@@ -1224,7 +1229,7 @@ Public Class HMapDwgConvert
          End Select
       End Function
 
-      ''' <summary>Konvertierung der Quell-LINE in eine LINE in der Ziel-Zeichnung</summary>
+      ''' <summary>Konvertierung der Quell-LINE (oder -LWPOLYLINE) in eine LINE in der Ziel-Zeichnung</summary>
       ''' <param name="MapProj">MAP3D-Projekt</param>
       ''' <param name="SourceObj">Zu kopierendes DwgObjItem</param>
       ''' <param name="SourceTrAct">SourceTraAct der Quellzeichnung</param>
@@ -1372,14 +1377,15 @@ Public Class HMapDwgConvert
       ''' <param name="ModSp"></param>
       ''' <param name="AttNames">durch ";" oder "," getrennte Attributsbezeichnungen</param>
       ''' <returns>Collection mit den gefundenen Z-Koordinaten und zugehörigen X/Y-Werten</returns>
-      ''' <remarks>Achtung: es gibt momentan erst die Implementierung für Attribut-Objekte (Def-Attribut wird ignoriert)</remarks>
+      ''' <remarks>Achtung: es gibt momentan erst die Implementierung für Attribut-Objekte (Def-Attribut wird ignoriert).
+      ''' Die Punkte gelten nur innerhalb derselben Transaktion (eines Konvertierungslaufs); jeder neue Lauf liest sie neu.</remarks>
       Private Function getZValuesByAttNames(ByRef TrAct As Transaction, _
                                             ByRef ModSp As BlockTableRecord, _
                                             ByVal AttNames As String) As Microsoft.VisualBasic.Collection
          getZValuesByAttNames = Nothing
 
          'LastPntColl zufällig aktuell?
-         If Not pLastPntColl Is Nothing AndAlso pLastPntColl_HeightAttributesStr = AttNames Then      'diese Attlist lade ich schon
+         If Not pLastPntColl Is Nothing AndAlso pLastPntColl_HeightAttributesStr = AttNames AndAlso pLastPntColl_TrAct Is TrAct Then      'diese Attlist lade ich schon
             getZValuesByAttNames = pLastPntColl
          Else
             getZValuesByAttNames = New Collection
@@ -1416,6 +1422,7 @@ Public Class HMapDwgConvert
             'pLastPntColl abchecken
             pLastPntColl = getZValuesByAttNames
             pLastPntColl_HeightAttributesStr = AttNames
+            pLastPntColl_TrAct = TrAct
          End If
       End Function
 

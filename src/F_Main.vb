@@ -142,7 +142,8 @@ Public Class F_Main
                     Me.BringToFront()
 
                 Catch ex As Exception
-
+                    Me.BringToFront()
+                    MsgBox("Fehler beim Hervorheben der Objekte" & vbCrLf & ex.Message, MsgBoxStyle.Critical)
                 Finally
                     If pAcadTrans IsNot Nothing Then
                         pAcadTrans.Dispose()
@@ -220,7 +221,8 @@ Public Class F_Main
                             ' Copying to the plain name failed, for example because that file is
                             ' still open. This loop looks for the first free or deletable name
                             ' with a two-digit suffix, 00 to 99. pNewOk becomes False once such a
-                            ' name is found, and that ends the loop.
+                            ' name is found, and that ends the loop. The template is then copied
+                            ' to that name.
                             Dim pOverwrite As Integer = 0
                             Do
                                 ' Cuts off the last four characters, the extension with its dot,
@@ -251,7 +253,8 @@ Public Class F_Main
                                 pOverwrite += 1
                             Loop While pOverwrite < 100
                             If Not My.Computer.FileSystem.FileExists(pNewFileName) Then
-                                pOKDebug = True
+                                My.Computer.FileSystem.CopyFile(TXT_TemplateDwgName.Text, pNewFileName)
+                                pOKDebug = My.Computer.FileSystem.FileExists(pNewFileName)
                             Else
                                 MessageAdd("Fehler beim Kopieren der Vorlagenzeichnung aufgetreten (temporaere Zeichnung '" & pNewFileName & "' konnte nicht erzeugt werden", "TORTERIO.HMap.HMapDwgConvert.F_Main.CMD_DwgConvert", ex, MsgTypes.Err, False, Nothing)
                                 pOKDebug = False
@@ -377,6 +380,11 @@ Public Class F_Main
                         pResultDwgLock.Dispose()
                         pResultDwgLock = Nothing
                     End If
+                    ' A run that failed after the result drawing was opened closes it unsaved,
+                    ' and the drawing that was current before is current again.
+                    If Not pOKDebug AndAlso pResultDrawingAcDocument IsNot Nothing Then
+                        closeAcadDocument(acApp.DocumentManager, pResultDrawingAcDocument, True, True)
+                    End If
                 End Try
 
                 ' The result database is saved under a separate temporary name and closed first.
@@ -386,7 +394,9 @@ Public Class F_Main
                     ' pResultAcDocument.CloseAndSave(pNewFileName) ist einfacher, allerdings konnte nicht festgestellt werden, ob das Open des einen Files (ursprüngliche Dwg- oder Tempel-Dwg) vorher erfolgreich war
                     Try
                         'Datenbank unter temporärem Namen speichern, schliessen und zurückkopieren
-                        Dim pLOGOUTName As String = System.IO.Path.GetTempFileName & ".DWG"
+                        ' GetTempFileName creates an empty file; it is deleted with the copy below.
+                        Dim pEmptyTempName As String = System.IO.Path.GetTempFileName
+                        Dim pLOGOUTName As String = pEmptyTempName & ".DWG"
 
                         ' The file name is taken before the document is closed, because the
                         ' database is no longer usable afterwards.
@@ -399,6 +409,7 @@ Public Class F_Main
                         'die temporären Daten überschreiben
                         My.Computer.FileSystem.CopyFile(pLOGOUTName, pTempFileName, True)
                         My.Computer.FileSystem.DeleteFile(pLOGOUTName)
+                        My.Computer.FileSystem.DeleteFile(pEmptyTempName)
 
                     Catch ex As Exception
                         MessageAdd("Fehler beim Konvertieren aufgetreten (temporaere Zeichnung '" & pNewFileName & "' konnte nicht gespeichert werden", "TORTERIO.HMap.HMapDwgConvert.F_Main.CMD_DwgConvert", ex, MsgTypes.Err, False, Nothing)
@@ -809,8 +820,8 @@ Public Class F_Main
 
     ''' <summary>
     ''' Mirrors edited rule properties into the matching cells of the rule row. For a new block
-    ''' name, the attribute names come from the template. They are empty when the block is not in
-    ''' the template.
+    ''' name, the attribute names come from the template. They are empty when no template is
+    ''' loaded or the block is not in it.
     ''' </summary>
     Private Sub PG_ConversionDetails_PropertyValueChanged(ByVal s As Object,
                   ByVal e As System.Windows.Forms.PropertyValueChangedEventArgs) Handles PG_ConversionDetails.PropertyValueChanged
@@ -828,7 +839,7 @@ Public Class F_Main
                         If pDwgConvItemRow.Cells("DestObjBlockName").Value.ToString <> e.ChangedItem.Value.ToString Then
                             'neuer Block gefragt
                             pDwgConvItemRow.Cells("DestObjBlockName").Value = e.ChangedItem.Value
-                            If pTemplateAttNames.Contains(e.ChangedItem.Value.ToString.ToUpper) Then
+                            If pTemplateAttNames IsNot Nothing AndAlso pTemplateAttNames.Contains(e.ChangedItem.Value.ToString.ToUpper) Then
                                 DirectCast(PG_ConversionDetails.SelectedObject, DwgConvItem).DestObjAttNames = pTemplateAttNames(e.ChangedItem.Value.ToString.ToUpper)
                             Else
                                 DirectCast(PG_ConversionDetails.SelectedObject, DwgConvItem).DestObjAttNames = ""

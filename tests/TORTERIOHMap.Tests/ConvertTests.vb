@@ -1,5 +1,6 @@
 ' Jobs J9 (convert) and J10 (delete source elements), and the rules convertItem rests on.
 Imports System.Globalization
+Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Imports TORTERIO.HMap.HMapDwgConvert
@@ -25,8 +26,8 @@ Public Class ConvertTests
    End Sub
 
    ''' <summary>Starts the command, chooses template and rules and analyses the drawing.</summary>
-   Private Sub Prepare(Rules As DwgConvItem(), Optional DeleteSourceElements As Boolean = False, Optional TemplateLines As String() = Nothing)
-      pForm = StartCommand(pDrawing)
+   Private Sub Prepare(Rules As DwgConvItem(), Optional DeleteSourceElements As Boolean = False, Optional TemplateLines As String() = Nothing, Optional Drawing As String = Nothing)
+      pForm = StartCommand(If(Drawing, pDrawing))
       pForm.CHK_DeleteSourceElements.Checked = DeleteSourceElements
       pForm.TXT_TemplateDwgName.Text = WriteFile(pDir, "Vorlage.dwt", If(TemplateLines, Template))
       pForm.TXT_ConfigName.Text = WriteRules(pDir, Rules)
@@ -131,13 +132,44 @@ Public Class ConvertTests
    <InlineData(cDXFName_LWPOLYLINE, cDwgConvItem_DestZType_ZIsOriginal, "", "kann nicht mit Typ '" & cDwgConvItem_DestZType_ZIsOriginal & "' durchgeführt werden")>
    <InlineData(cDXFName_3DPOLYLINE, cDwgConvItem_DestZType_Z0, "POLYLINE S_ACHSE 10,10,0 20,10,0 20,20,0 closed", "")>
    <InlineData(cDXFName_3DPOLYLINE, cDwgConvItem_DestZType_ZInAttr, "POLYLINE S_ACHSE 10,10,123.45 20.0004,10,56.5 20,20,4 closed", "")>
-   <InlineData(cDXFName_LINE, cDwgConvItem_DestZType_Z0, "", "Konvertierung von LWPOLYLINE nach LINE nicht unterstützt")>
+   <InlineData(cDXFName_LINE, cDwgConvItem_DestZType_Z0, "LINE S_ACHSE 10,10,0 10,10,0", "")>
    Public Sub ZMode_OfAPolyline(DestType As String, ZType As String, Expected As String, Message As String)
       Dim lTexts As List(Of String) = RunConversion(Rule("Strasse", "LWPOLYLINE", "", DestType, "S_ACHSE", ZType, ZAttName:="HOEHE;H"))
       Assert.Equal(Expected, String.Join("|", Result()))
       If Message <> "" Then
          Assert.Contains(Message, lTexts(1))
       End If
+   End Sub
+
+   <Fact>
+   Public Sub ZInAttr_HeightsAreReadAgainForTheNextConversion()
+      RunConversion(Rule("Strasse", "LWPOLYLINE", "", cDXFName_3DPOLYLINE, "S_ACHSE", cDwgConvItem_DestZType_ZInAttr, ZAttName:="HOEHE;H"))
+      ' the same rule on another drawing, where point 101 has another height
+      AcApp.DocumentManager.Open(WriteFile(NewFolder(), "Bestand.dwg", Source.Select(Function(pLine) pLine.Replace("text=123,45", "text=200")).ToArray), False)
+      pForm.CMD_AnalyseDrawing_Current.PerformClick()
+      Using lDialogs As New DialogWatcher(AddressOf EnterGlobals)
+         pForm.CMD_DwgConvert.PerformClick()
+      End Using
+      Assert.Equal("POLYLINE S_ACHSE 10,10,200 20.0004,10,56.5 20,20,4 closed", Result().Single)
+   End Sub
+
+   <Fact>
+   Public Sub Convert_WhenThePlainTempNameCannotBeWritten_TheTemplateIsCopiedToTheNextFreeName()
+      Dim lBlocked As String = Path.Combine(FileIO.SpecialDirectories.Temp, "Gesperrt.dwg")
+      Dim lFreeName As String = Path.Combine(FileIO.SpecialDirectories.Temp, "Gesperrt00.dwg")
+      ' a folder of that name: copying the template there fails
+      Directory.CreateDirectory(lBlocked)
+      Try
+         Prepare(StandardRules, Drawing:=WriteFile(pDir, "Gesperrt.dwg", Source))
+         Using lDialogs As New DialogWatcher(AddressOf EnterGlobals)
+            pForm.CMD_DwgConvert.PerformClick()
+            Assert.Equal({"5 Objekte zu konvertieren" & vbCrLf & "5 konvertiert, 0 fehlerhaft"}, lDialogs.Texts)
+         End Using
+         Assert.Equal(5, ModelSpaceEntities(ReadDrawing(lFreeName)).Count)
+      Finally
+         Directory.Delete(lBlocked)
+         File.Delete(lFreeName)
+      End Try
    End Sub
 
    <Theory>

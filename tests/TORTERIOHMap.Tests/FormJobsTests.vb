@@ -124,6 +124,16 @@ Public Class FormJobsTests
    End Sub
 
    <Fact>
+   Public Sub J7_EditRule_ABlockChosenBeforeAnyTemplateGetsNoAttributeNames()
+      Dim lForm As F_Main = StartCommand(pDrawing)
+      lForm.CMD_AnalyseDrawing_Current.PerformClick()
+      ClickCell(lForm.DGV_DwgItems, "DwgConvItem", 0)
+      EditProperty(lForm.PG_ConversionDetails, "DestObjBlockName", "VM_NEU")
+      Assert.Equal("Model|VM|INSERT|VMP|||VM_NEU||-1|-1", RowTexts(lForm.DGV_AllConfig)(0))
+      Assert.Equal("", CType(lForm.PG_ConversionDetails.SelectedObject, DwgConvItem).DestObjAttNames)
+   End Sub
+
+   <Fact>
    Public Sub J8_Highlight_ShowsTheSelectedObjectsUntilEnter()
       Dim lForm As F_Main = StartCommand(pDrawing)
       lForm.CMD_AnalyseDrawing_Current.PerformClick()
