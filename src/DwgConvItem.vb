@@ -905,14 +905,14 @@ Public Class HMapDwgConvert
 
          'Z-Wert setzen
          Select Case Me.DestZType
-            Case "" & cDwgConvItem_DestZType_Z0
+            Case cDwgConvItem_DestZType_Z0
                lDestBlockInsertPnt = New Point3d(lDestBlockInsertPnt.X, lDestBlockInsertPnt.Y, 0)
                lObjID = BlockRefInsert(DestTrAct, lDestModSp, Me.DestObjBlockName, lDestBlockInsertPnt, lDestLayerID, lDestBlockScale, lAcadBlkRef.Rotation, True)
 
-            Case "" & cDwgConvItem_DestZType_ZIsOriginal
+            Case cDwgConvItem_DestZType_ZIsOriginal
                lObjID = BlockRefInsert(DestTrAct, lDestModSp, Me.DestObjBlockName, lDestBlockInsertPnt, lDestLayerID, lDestBlockScale, lAcadBlkRef.Rotation, True)
 
-            Case "" & cDwgConvItem_DestZType_ZInAttr
+            Case cDwgConvItem_DestZType_ZInAttr
                If Not Me.DestZType_AttName Is Nothing AndAlso Me.DestZType_AttName.Trim.Length > 0 Then
                   ' Names may be separated by "," or ";". The first name whose attribute on this
                   ' block has a non-blank value supplies the height; for example, "HOEHE;H2" tries
@@ -956,7 +956,7 @@ Public Class HMapDwgConvert
                   lObjID = BlockRefInsert(DestTrAct, lDestModSp, Me.DestObjBlockName, lDestBlockInsertPnt, lDestLayerID, lDestBlockScale, lAcadBlkRef.Rotation, True)
                End If
 
-            Case "" & cDwgConvItem_DestZType_ZInDgmHoehe
+            Case cDwgConvItem_DestZType_ZInDgmHoehe
 
             Case Else
                Call TORTERIOMessaging.MessageAdd("Konvertierung von '" & cDXFName_INSERT & "' nach '" & Me.DestObjDxfName & "' ist nicht implementiert", "TORTERIO.HMap.HMapDwgConvert.DwgConvItem.convertItem_INSERT", Nothing, True)
@@ -985,15 +985,15 @@ Public Class HMapDwgConvert
                         Dim lDestAttName As String = lAttName(0).Trim
                         Dim lSourceAttDef As String = lAttName(1).Replace("<", "").Replace(">", "")
 
-                        If lSourceAttDef.ToUpper.StartsWith("" & cDwgConvItem_SourceType_ATT & ":") Then
-                           Dim lSourceAttName As String = Replace(lSourceAttDef, "" & cDwgConvItem_SourceType_ATT & ":", "", , , CompareMethod.Text)
+                        If lSourceAttDef.ToUpper.StartsWith(cDwgConvItem_SourceType_ATT & ":") Then
+                           Dim lSourceAttName As String = Replace(lSourceAttDef, cDwgConvItem_SourceType_ATT & ":", "", , , CompareMethod.Text)
                            Dim lSourceAttValue As String = BlockRefGetAttValue(SourceTrAct, lAcadBlkRef.AttributeCollection, lSourceAttName)
 
                            'und wegschreiben
                            Call BlockRefSetAttValue(DestTrAct, lAcadBlkRef_Dest.AttributeCollection, lDestAttName, lSourceAttValue, False)
 
-                        ElseIf lSourceAttDef.ToUpper.StartsWith("" & cDwgConvItem_SourceType_GLOBAL & ":") Then     'Wert aus globalen Attributen holen
-                           Dim lSourceGlobalAttName As String = Replace(lSourceAttDef, "" & cDwgConvItem_SourceType_GLOBAL & ":", "", , , CompareMethod.Text)
+                        ElseIf lSourceAttDef.ToUpper.StartsWith(cDwgConvItem_SourceType_GLOBAL & ":") Then     'Wert aus globalen Attributen holen
+                           Dim lSourceGlobalAttName As String = Replace(lSourceAttDef, cDwgConvItem_SourceType_GLOBAL & ":", "", , , CompareMethod.Text)
 
                            Try
                               ' The text after "GLOBAL:" must be a public property name of
@@ -1049,7 +1049,7 @@ Public Class HMapDwgConvert
 
          'Z-Wert setzen
          Select Case Me.DestZType
-            Case "" & cDwgConvItem_DestZType_Z0
+            Case cDwgConvItem_DestZType_Z0
                'Z=0
                Dim lPoly As New DatabaseServices.Polyline
                Dim lColl3dPnts As New Point3dCollection
@@ -1089,13 +1089,13 @@ Public Class HMapDwgConvert
             ' A lightweight polyline holds one elevation for all vertices, so only Z=0 is accepted
             ' for this target. The other height modes only log a configuration error and create
             ' nothing.
-            Case "" & cDwgConvItem_DestZType_ZIsOriginal
+            Case cDwgConvItem_DestZType_ZIsOriginal
                Dim lErrMess As String = "Fehler bei Konfiguration: Konvertierung nach " & cDXFName_LWPOLYLINE & " kann nicht mit Typ '" & cDwgConvItem_DestZType_ZIsOriginal & "' durchgeführt werden."
                Call TORTERIOMessaging.MessageAdd(lErrMess, "TORTERIO.HMap.HMapDwgConvert.HMapDwgConvert.convertItem_" & cDXFName_LWPOLYLINE, Nothing, True)
-            Case "" & cDwgConvItem_DestZType_ZInAttr
+            Case cDwgConvItem_DestZType_ZInAttr
                Dim lErrMess As String = "Fehler bei Konfiguration: Konvertierung nach " & cDXFName_LWPOLYLINE & " kann nicht mit Typ '" & cDwgConvItem_DestZType_ZInAttr & "' durchgeführt werden."
                Call TORTERIOMessaging.MessageAdd(lErrMess, "TORTERIO.HMap.HMapDwgConvert.HMapDwgConvert.convertItem_" & cDXFName_LWPOLYLINE, Nothing, True)
-            Case "" & cDwgConvItem_DestZType_ZInDgmHoehe
+            Case cDwgConvItem_DestZType_ZInDgmHoehe
                Dim lErrMess As String = "Fehler bei Konfiguration: Konvertierung nach " & cDXFName_LWPOLYLINE & " kann nicht mit Typ '" & cDwgConvItem_DestZType_ZInDgmHoehe & "' durchgeführt werden."
                Call TORTERIOMessaging.MessageAdd(lErrMess, "TORTERIO.HMap.HMapDwgConvert.HMapDwgConvert.convertItem_" & cDXFName_LWPOLYLINE, Nothing, True)
             Case Else
@@ -1125,7 +1125,7 @@ Public Class HMapDwgConvert
 
          'Z-Wert setzen
          Select Case Me.DestZType
-            Case "" & cDwgConvItem_DestZType_Z0
+            Case cDwgConvItem_DestZType_Z0
                'Z=0
                Dim lColl3dPnts As New Point3dCollection
                lAcadPoly.GetStretchPoints(lColl3dPnts)
@@ -1154,7 +1154,7 @@ Public Class HMapDwgConvert
                   Call TORTERIOMessaging.MessageAdd("Fehler bei Ermittlung der Koordinaten von Element (Handle: &h" & Hex(SourceObj.pObjID.Handle.Value) & ").", "TORTERIO.HMap.HMapDwgConvert.HMapDwgConvert.convertItem_LWPOLYLINE_to_3DPOLYLINE", Nothing, True)
                End If
 
-            Case "" & cDwgConvItem_DestZType_ZIsOriginal
+            Case cDwgConvItem_DestZType_ZIsOriginal
                Dim lColl3dPnts As New Point3dCollection
                lAcadPoly.GetStretchPoints(lColl3dPnts)
                If Not lColl3dPnts Is Nothing AndAlso lColl3dPnts.Count > 0 Then
@@ -1176,7 +1176,7 @@ Public Class HMapDwgConvert
                   Call TORTERIOMessaging.MessageAdd("Fehler bei Ermittlung der Koordinaten von Element (Handle: &h" & Hex(SourceObj.pObjID.Handle.Value) & ").", "TORTERIO.HMap.HMapDwgConvert.HMapDwgConvert.convertItem_LWPOLYLINE_to_3DPOLYLINE", Nothing, True)
                End If
 
-            Case "" & cDwgConvItem_DestZType_ZInAttr
+            Case cDwgConvItem_DestZType_ZInAttr
                'Z aus Attribut einsetzen
                Dim lModSp As BlockTableRecord = getModelSpace(SourceTrAct, SourceObj.pObjID.Database)
                Dim lPntDat As Collection = getZValuesByAttNames(SourceTrAct, lModSp, Me.DestZType_AttName)
@@ -1222,7 +1222,7 @@ Public Class HMapDwgConvert
                   End If
                End If
 
-            Case "" & cDwgConvItem_DestZType_ZInDgmHoehe
+            Case cDwgConvItem_DestZType_ZInDgmHoehe
 
             Case Else
                Call TORTERIOMessaging.MessageAdd("Konvertierung von '" & cDXFName_LWPOLYLINE & "' nach '" & Me.DestObjDxfName & "' ist nicht implementiert", "TORTERIO.HMap.HMapDwgConvert.DwgConvItem.convertItem_LWPOLYLINE_to_3DPOLYLINE", Nothing, True)
@@ -1250,7 +1250,7 @@ Public Class HMapDwgConvert
 
          'Z-Wert setzen
          Select Case Me.DestZType
-            Case "" & cDwgConvItem_DestZType_Z0
+            Case cDwgConvItem_DestZType_Z0
                'Z=0
                Dim lLine As New DatabaseServices.Line
                ' The source is read as a Curve, so only StartPoint and EndPoint are used, both
@@ -1270,7 +1270,7 @@ Public Class HMapDwgConvert
                   End If
                End If      'lNewObjId.IsValid
 
-            Case "" & cDwgConvItem_DestZType_ZIsOriginal
+            Case cDwgConvItem_DestZType_ZIsOriginal
                Dim lLine As New DatabaseServices.Line
                lLine.StartPoint = lAcadPoly.StartPoint
                lLine.EndPoint = lAcadPoly.EndPoint
@@ -1287,7 +1287,7 @@ Public Class HMapDwgConvert
                   End If
                End If      'lNewObjId.IsValid
 
-            Case "" & cDwgConvItem_DestZType_ZInAttr
+            Case cDwgConvItem_DestZType_ZInAttr
                'Z aus Attribut einsetzen
                Dim lModSp As BlockTableRecord = getModelSpace(SourceTrAct, SourceObj.pObjID.Database)
                Dim lPntDat As Collection = getZValuesByAttNames(SourceTrAct, lModSp, Me.DestZType_AttName)
@@ -1335,7 +1335,7 @@ Public Class HMapDwgConvert
                   End If
                End If
 
-            Case "" & cDwgConvItem_DestZType_ZInDgmHoehe
+            Case cDwgConvItem_DestZType_ZInDgmHoehe
 
             Case Else
                Call TORTERIOMessaging.MessageAdd("Konvertierung von '" & cDXFName_LINE & "' nach '" & Me.DestObjDxfName & "' ist nicht implementiert", "TORTERIO.HMap.HMapDwgConvert.DwgConvItem.convertItem_LINE_to_LINE", Nothing, True)
