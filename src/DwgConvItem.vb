@@ -410,7 +410,7 @@ Public Class HMapDwgConvert
                   ' name instead. getDrawingObjects only passes entities from layout records.
                   SourceLayoutname = lLayout.LayoutName
                Else
-                  SourceLayoutname = DirectCast(lOwner, BlockTableRecord).Name
+                  SourceLayoutname = lBlockTableRecord.Name
                End If
             End If
 
@@ -1406,7 +1406,7 @@ Public Class HMapDwgConvert
                            ' ".", placed at the block's insertion X/Y.
                            Dim lPnt As Point3d = lBref.Position
                            'Ergänzen
-                           Dim lZValue As New ZPointValue(lPnt.X, lPnt.Y, Val(Replace(CType(lAttRef, DBText).TextString, ",", ".")))
+                           Dim lZValue As New ZPointValue(lPnt.X, lPnt.Y, Val(Replace(lAttRef.TextString, ",", ".")))
                            'wenn nicht vorhanden, dann ergänzen
                            If Not getZValuesByAttNames.Contains(lZValue.Key) Then
                               getZValuesByAttNames.Add(lZValue, lZValue.Key)
