@@ -720,13 +720,12 @@ Public Class F_Main
 
             If pConfigItems.Count > 0 Then
                 'Datei löschen und neue mit Werten erstellen
-                Dim pFileName As String = FileName
                 Try
-                    If My.Computer.FileSystem.FileExists(pFileName) Then
-                        My.Computer.FileSystem.DeleteFile(pFileName)
+                    If My.Computer.FileSystem.FileExists(FileName) Then
+                        My.Computer.FileSystem.DeleteFile(FileName)
                     End If
                     Dim mySerializer As New System.Xml.Serialization.XmlSerializer(GetType(List(Of DwgConvItem)))
-                    Dim myFileStream As New FileStream(pFileName, FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None)
+                    Dim myFileStream As New FileStream(FileName, FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None)
                     mySerializer.Serialize(myFileStream, pConfigItems)
                     myFileStream.Close()
                     saveConfigData = True
