@@ -396,19 +396,19 @@ Public Class F_Main
                         'Datenbank unter temporärem Namen speichern, schliessen und zurückkopieren
                         ' GetTempFileName creates an empty file; it is deleted with the copy below.
                         Dim pEmptyTempName As String = System.IO.Path.GetTempFileName
-                        Dim pLOGOUTName As String = pEmptyTempName & ".DWG"
+                        Dim pSaveTempName As String = pEmptyTempName & ".DWG"
 
                         ' The file name is taken before the document is closed, because the
                         ' database is no longer usable afterwards.
                         Dim pTempFileName As String = pResultDatabase.Filename
                         'Datenbank als temporärer File aufbewahren
-                        pResultDatabase.SaveAs(pLOGOUTName, DwgVersion.Current)
+                        pResultDatabase.SaveAs(pSaveTempName, DwgVersion.Current)
 
                         closeAcadDocument(acApp.DocumentManager, pResultDrawingAcDocument, True, True)
 
                         'die temporären Daten überschreiben
-                        My.Computer.FileSystem.CopyFile(pLOGOUTName, pTempFileName, True)
-                        My.Computer.FileSystem.DeleteFile(pLOGOUTName)
+                        My.Computer.FileSystem.CopyFile(pSaveTempName, pTempFileName, True)
+                        My.Computer.FileSystem.DeleteFile(pSaveTempName)
                         My.Computer.FileSystem.DeleteFile(pEmptyTempName)
 
                     Catch ex As Exception
